@@ -146,7 +146,7 @@ Public Class MainWindow
     Private Async Sub ButtonConnect_Click(sender As Object, e As RoutedEventArgs)
 
         Await Controller.ConnectAsync(
-                        ComDeviceType.TCP, "192.168.0.82", 8802, "AUTO", 0)
+                        ComDeviceType.TCP, If(Environment.GetEnvironmentVariable("ILMU_ADDRESS"), "192.168.0.82"), 8802, "AUTO", 0)
 
     End Sub
 
