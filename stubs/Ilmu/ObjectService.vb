@@ -4,8 +4,9 @@
 ' controller answers Controlword2.
 
 Public Class ObjectService
-    Public Const LogFile As String = "Ilmu.log"
+    Private Const LogFile As String = "Ilmu.log"
 
+    Private ReadOnly Mode As ObjectServiceMode
     Private ReadOnly Logging As LoggingMode
     Private ReadOnly Subscriptions As New List(Of SubscriptionRequest)
     Private ReadOnly RequestLock As New SemaphoreSlim(1)
@@ -29,7 +30,6 @@ Public Class ObjectService
         Me.Logging = logging
     End Sub
 
-    Public ReadOnly Property Mode As ObjectServiceMode
     Public Property ComStatus As ComStatus
     Public Property MovementStatus As MovementStatus
     Public Property MovementMode As MovementMode
@@ -88,8 +88,11 @@ Public Class ObjectService
             Log($"GET {id}: not connected", LogErrorCodes.NotConnected)
             Return Nothing
         End If
-        Dim value = Double.Parse(Await RequestAsync($"GET {id}"), CultureInfo.InvariantCulture)
-        Return New ComObjectValue(id, value).GetValue(Of T)()
+        Return (Await ReadAsync(id)).GetValue(Of T)()
+    End Function
+
+    Private Async Function ReadAsync(id As ComObjectType) As Task(Of ComObjectValue)
+        Return New ComObjectValue(id, Double.Parse(Await RequestAsync($"GET {id}"), CultureInfo.InvariantCulture))
     End Function
 
     ' The Boolean arguments below are taken and not used by this stand-in.
@@ -151,8 +154,7 @@ Public Class ObjectService
                 For Each request In Subscriptions.ToArray()
                     If due.ContainsKey(request) AndAlso due(request) > Date.Now Then Continue For
                     due(request) = Date.Now.AddMilliseconds(request.IntervalInMS)
-                    Dim value = Double.Parse(Await RequestAsync($"GET {request.ComObject}"), CultureInfo.InvariantCulture)
-                    RaiseEvent RegisterChanged(Me, New ComObjectValue(request.ComObject, value))
+                    RaiseEvent RegisterChanged(Me, Await ReadAsync(request.ComObject))
                 Next
 
                 Dim status = (Await RequestAsync("STATUS")).Split("|"c)
