@@ -173,6 +173,8 @@ Public Class MainWindow
             ' Position in the field needs to be an int or a double
             Position = Double.Parse(TextboxPosition.Text.Replace(","c, "."c), System.Globalization.CultureInfo.InvariantCulture)
         Catch ex As Exception
+            Debug.WriteLine("Invalid position: " & TextboxPosition.Text)
+            Return
         End Try
 
         ' Commas become dots, so either decimal separator parses under the invariant culture.
