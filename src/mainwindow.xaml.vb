@@ -206,9 +206,9 @@ Public Class MainWindow
         ' The checkbox decides between the record-based method with a torque threshold and direct
         ' manual positioning.
         If TorqueLimited Then
-            MovementResult = Await MovementMethod1_ManualWithTorqueLimit(Position, Speed, Acceleration, TorqueLimit)
+            MovementResult = Await MoveFromPositionDataWithTorqueLimit(Position, Speed, Acceleration, TorqueLimit)
         Else
-            MovementResult = Await MovementMethod2_AutomaticPositioning(Position, Speed, Acceleration)
+            MovementResult = Await MoveByManualPositioning(Position, Speed, Acceleration)
         End If
 
         Debug.WriteLine("Movement Result: " & MovementResult.ToString)
@@ -220,7 +220,7 @@ Public Class MainWindow
     ''' record 0. Both records must be written before the start command, or the sequence runs old
     ''' record data.
     ''' </summary>
-    Private Async Function MovementMethod1_ManualWithTorqueLimit(Position As Double, Speed As Double, Acceleration As Double, TorqueLimit As Double) As Task(Of LogErrorCodes)
+    Private Async Function MoveFromPositionDataWithTorqueLimit(Position As Double, Speed As Double, Acceleration As Double, TorqueLimit As Double) As Task(Of LogErrorCodes)
         ' Authored until now we need to write the new position data onto the controller 
         ' and then send a new movement command to the controller so the evaluation may 
         ' be processed (by the controller).
@@ -279,7 +279,7 @@ Public Class MainWindow
     ''' Sends the target, speed and acceleration in one manual positioning command, with no torque
     ''' limit.
     ''' </summary>
-    Private Async Function MovementMethod2_AutomaticPositioning(Position As Double, Speed As Double, Acceleration As Double) As Task(Of LogErrorCodes)
+    Private Async Function MoveByManualPositioning(Position As Double, Speed As Double, Acceleration As Double) As Task(Of LogErrorCodes)
         ' Authored until now we can directly send a new movement command to the controller 
         ' so the evaluation may be processed (by the controller).
 
