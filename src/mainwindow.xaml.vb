@@ -226,46 +226,46 @@ Public Class MainWindow
         ' be processed (by the controller).
 
         ' Prepare controlword2
-        Dim Controlword2_1 As PositionControlword2 = Await Controller.GetComObjectValueAsync(Of Double)(ComObjectType.Controlword2, 0, ComObjectType.PositionControlword2)
+        Dim RecordControlword2 As PositionControlword2 = Await Controller.GetComObjectValueAsync(Of Double)(ComObjectType.Controlword2, 0, ComObjectType.PositionControlword2)
         ' Controlword2 is read from the controller first, so only these two bits change and all
         ' other bits keep their current state.
-        Controlword2_1 = Controlword2_1 Or PositionControlword2.CMDC_CLEAR_ERROR
-        Controlword2_1 = Controlword2_1 And Not PositionControlword2.SET_PROFILE_PARAMETERS_IMMEDIATE
+        RecordControlword2 = RecordControlword2 Or PositionControlword2.CMDC_CLEAR_ERROR
+        RecordControlword2 = RecordControlword2 And Not PositionControlword2.SET_PROFILE_PARAMETERS_IMMEDIATE
 
         ' Prepare control word for positioning
-        Dim Controlword_1 As PositionControlword = PositionControlword.CWO_NEW_SETPOINT Or PositionControlword.CWO_RESYNCHRONIZE Or PositionControlword.CWO_CHANGE_IMMEDIATE
+        Dim TargetControlword As PositionControlword = PositionControlword.CWO_NEW_SETPOINT Or PositionControlword.CWO_RESYNCHRONIZE Or PositionControlword.CWO_CHANGE_IMMEDIATE
 
         ' Pass parameters to active position record
-        Dim PositionInfo_1 As PositionInfo = New PositionInfo With
+        Dim TargetRecord As PositionInfo = New PositionInfo With
             {
                 .Endpos = Position,
                 .Accel = Acceleration,
                 .Decel = Acceleration,
                 .Speed = Speed,
-                .Controlword2 = Controlword2_1,
+                .Controlword2 = RecordControlword2,
                 .TorqueThreshold = TorqueLimit,
                 .Successor = 1,
-                .Controlword = Controlword_1
+                .Controlword = TargetControlword
             }
         ' Record 0 holds the entered target, and its Successor of 1 chains it to record 1 written
         ' below.
-        Await Controller.WritePositionDataAsync(0, PositionInfo_1, False)
+        Await Controller.WritePositionDataAsync(0, TargetRecord, False)
 
         ' Prepare movement
-        Dim PositionInfo_2 As PositionInfo = New PositionInfo With
+        Dim ReturnRecord As PositionInfo = New PositionInfo With
             {
                 .Endpos = 0,
                 .Accel = Acceleration,
                 .Decel = Acceleration,
                 .Speed = Speed * 2,
-                .Controlword2 = Controlword2_1,
+                .Controlword2 = RecordControlword2,
                 .TorqueThreshold = TorqueLimit,
                 .Successor = 0, ' End of sequence
                 .Controlword = 0
             }
         ' Record 1 drives to position 0 at twice the entered speed, so a speed of 50 gives 100.
         ' Its Successor of 0 ends the chain.
-        Await Controller.WritePositionDataAsync(1, PositionInfo_2, False)
+        Await Controller.WritePositionDataAsync(1, ReturnRecord, False)
 
         ' Start position data record 0
         Dim Result = Await Controller.SendMovementCommandToControllerAsync(
