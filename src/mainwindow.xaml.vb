@@ -67,11 +67,10 @@ Public Class MainWindow
     Private Sub Controller_RegisterChanged(sender As ObjectService, register As ComObjectValue)
         Select Case register.ID
             Case ComObjectType.Statusword
-                Dim value As UInt32 = register.GetValue(Of UInt32)()
                 ' Only the latest status word is kept. Statusword is not in the subscription list,
                 ' so it updates only when the controller reports it. The other cases are received
                 ' but ignored.
-                LastStatusWord = value
+                LastStatusWord = register.GetValue(Of UInt32)()
 
             Case ComObjectType.OutputPosition
 
@@ -267,12 +266,9 @@ Public Class MainWindow
         ' Its Successor of 0 ends the chain.
         Await Controller.WritePositionDataAsync(1, ReturnRecord, False)
 
-        ' Start position data record 0
-        Dim Result = Await Controller.SendMovementCommandToControllerAsync(
+        ' Start position data record 0. This is the result of the start command only.
+        Return Await Controller.SendMovementCommandToControllerAsync(
                 MovementMode.PositionControlFromPositionData, 0, 0, 0, PositioningMode.Normal, True)
-
-        ' This is the result of the start command only.
-        Return Result
     End Function
 
     ''' <summary>
