@@ -16,7 +16,7 @@ Public Class MainWindow
         '
         ' Init ILMUlib as ObjectService 
         '
-        Controller = New Item.Ilmu.ObjectService.ObjectService( _
+        Controller = New ObjectService( _
                         ObjectServiceMode.Client, LoggingMode.File Or LoggingMode.Window Or LoggingMode.Immediately, False)
 
         '---------------------------------------------------------------------------------
@@ -95,7 +95,7 @@ Public Class MainWindow
         Debug.WriteLine("MoveStatus: " & sender.MovementStatus.ToString & " | MoveMode: " & sender.MovementMode.ToString)
     End Sub
 
-    Private Sub Controller_LogMessage(sender As ObjectService, e As Item.Ilmu.ObjectService.Logger.LogMessageEventArgs)
+    Private Sub Controller_LogMessage(sender As ObjectService, e As Logger.LogMessageEventArgs)
         ' The numeric code is shown by its LogErrorCodes name. A value with no matching member
         ' prints as a number.
         Debug.WriteLine(e.Message & " [" & CType(e.ErrorCode, LogErrorCodes).ToString & "]")
@@ -201,7 +201,7 @@ Public Class MainWindow
         Position = Math.Max(CurrentAbsSoftwareMinus - 0.5, Math.Min(CurrentAbsSoftwarePlus + 0.5, Position))
 
         ' Toggle between two driving types
-        Dim MovementResult As Item.Ilmu.ObjectService.LogErrorCodes
+        Dim MovementResult As LogErrorCodes
         ' The checkbox decides between the record-based method with a torque threshold and direct
         ' manual positioning.
         If TorqueLimited Then
