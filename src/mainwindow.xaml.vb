@@ -220,7 +220,7 @@ Public Class MainWindow
     ''' record data.
     ''' </summary>
     Private Async Function MoveFromPositionDataWithTorqueLimit(Position As Double, Speed As Double, Acceleration As Double, TorqueLimit As Double) As Task(Of LogErrorCodes)
-        ' Authored until now we need to write the new position data onto the controller 
+        ' Here we need to write the new position data onto the controller 
         ' and then send a new movement command to the controller so the evaluation may 
         ' be processed (by the controller).
 
@@ -276,7 +276,7 @@ Public Class MainWindow
     ''' limit.
     ''' </summary>
     Private Async Function MoveByManualPositioning(Position As Double, Speed As Double, Acceleration As Double) As Task(Of LogErrorCodes)
-        ' Authored until now we can directly send a new movement command to the controller 
+        ' Here we can directly send a new movement command to the controller 
         ' so the evaluation may be processed (by the controller).
 
         Return Await Controller.SendMovementCommandToControllerAsync(
