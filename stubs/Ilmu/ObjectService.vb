@@ -6,7 +6,6 @@
 Public Class ObjectService
     Private Const LogFile As String = "Ilmu.log"
 
-    Private ReadOnly Mode As ObjectServiceMode
     Private ReadOnly Logging As LoggingMode
     Private ReadOnly Subscriptions As New List(Of SubscriptionRequest)
     Private ReadOnly RequestLock As New SemaphoreSlim(1)
@@ -24,9 +23,8 @@ Public Class ObjectService
     Public Event MovementStatusChanged(sender As ObjectService)
     Public Event ErrorsReported(sender As ObjectService, e As List(Of String))
 
-    ' The third argument is taken and not used by this stand-in.
+    ' The mode and the third argument are taken and not used by this stand-in.
     Public Sub New(mode As ObjectServiceMode, logging As LoggingMode, unused As Boolean)
-        Me.Mode = mode
         Me.Logging = logging
     End Sub
 
